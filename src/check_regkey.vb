@@ -118,7 +118,7 @@ Module check_regkey
 			If CStr(My.Computer.Registry.GetValue(key, subkey, Nothing)) Is Nothing Then
 				ExitToNagios(UNKNOWN, "UNKNOWN: Registry key " & key & "\" & subkey & " does not exist.")
 			Else
-				Dim keyValue As String = CStr(My.Computer.Registry.GetValue(key, subkey, Nothing)).ToString
+				Dim keyValue As String = CStr(My.Computer.Registry.GetValue(key, subkey, Nothing))
 				If debug Then Console.WriteLine(key & "\" & subkey & " => " & keyValue)
 				' This raises the status from -1 to 0.
 				ReturnCode = OK
