@@ -112,21 +112,20 @@ Module check_regkey
 			timer.Enabled = True
 
 			'// temporary return value
-			Dim regKey As String = "notSet"
+			Dim keyValue As String = "notSet"
 
 			'// read registry key
 			If CStr(My.Computer.Registry.GetValue(key, subkey, Nothing)) Is Nothing Then
 				ExitToNagios(UNKNOWN, "UNKNOWN: Registry key " & key & "\" & subkey & " does not exist.")
 			Else
-				Dim keyValue As String = CStr(My.Computer.Registry.GetValue(key, subkey, Nothing))
+				keyValue = CStr(My.Computer.Registry.GetValue(key, subkey, Nothing))
 				If debug Then Console.WriteLine(key & "\" & subkey & " => " & keyValue)
 				' This raises the status from -1 to 0.
 				ReturnCode = OK
-				regKey = keyValue
 			End If
 
 			'// script terminates here
-			ExitToNagios(ReturnCode, regKey)
+			ExitToNagios(ReturnCode, keyValue)
 
 		Catch e As Exception
 
